@@ -1844,7 +1844,7 @@ STopi:
 
                     ' Resets the shared state, so a later plugin instance starts with no
                     ' connection.
-                    GlobalVariables.wb_list = Nothing
+                    GlobalVariables.wb_list = ""
                     GlobalVariables.excelMain = Nothing
                     GlobalVariables.isVisible = Nothing
                 Catch ex As Exception
