@@ -105,7 +105,6 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Workbook
         Private ReadOnly path As String
-        Private ReadOnly wrappers As New Dictionary(Of ClosedXML.Excel.IXLWorksheet, Worksheet)
         Friend ReadOnly Book As ClosedXML.Excel.XLWorkbook
         Friend ActiveSheet As ClosedXML.Excel.IXLWorksheet
         Friend ReadOnly Window As New Window
@@ -128,11 +127,6 @@ Namespace Microsoft.Office.Interop.Excel
             Parent = application
             Worksheets = New Sheets(Me)
         End Sub
-
-        Friend Function Wrap(sheet As ClosedXML.Excel.IXLWorksheet) As Worksheet
-            If Not wrappers.ContainsKey(sheet) Then wrappers(sheet) = New Worksheet(Me, sheet)
-            Return wrappers(sheet)
-        End Function
 
         ' Saved into memory first: ClosedXML reads the stream it last saved to when it saves again.
         Public Sub Save()
@@ -172,26 +166,25 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>By 1-based index or by name.</summary>
         Default Public ReadOnly Property Item(Index As Object) As Worksheet
             Get
-                If TypeOf Index Is String Then Return workbook.Wrap(workbook.Book.Worksheet(CStr(Index)))
-                Return workbook.Wrap(workbook.Book.Worksheet(CInt(Index)))
+                If TypeOf Index Is String Then Return New Worksheet(workbook, workbook.Book.Worksheet(CStr(Index)))
+                Return New Worksheet(workbook, workbook.Book.Worksheet(CInt(Index)))
             End Get
         End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return workbook.Book.Worksheets.Select(AddressOf workbook.Wrap).ToArray().GetEnumerator()
+            Return workbook.Book.Worksheets.Select(Function(sheet) New Worksheet(workbook, sheet)).ToArray().GetEnumerator()
         End Function
 
         ''' <summary>Inserts a new sheet before the active one and makes it active.</summary>
         Public Function Add() As Worksheet
             workbook.ActiveSheet = workbook.Book.Worksheets.Add(workbook.ActiveSheet.Position)
-            Return workbook.Wrap(workbook.ActiveSheet)
+            Return New Worksheet(workbook, workbook.ActiveSheet)
         End Function
     End Class
 
     Public Class Worksheet
         Friend ReadOnly Workbook As Workbook
         Friend ReadOnly Sheet As ClosedXML.Excel.IXLWorksheet
-        Friend ReadOnly Charts As New List(Of ChartObject)
 
         Friend Sub New(workbook As Workbook, sheet As ClosedXML.Excel.IXLWorksheet)
             Me.Workbook = workbook
@@ -222,7 +215,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         Public Function ChartObjects() As ChartObjects
-            Return New ChartObjects(Me)
+            Return New ChartObjects(Workbook.Parent)
         End Function
     End Class
 

@@ -189,16 +189,16 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Pastes from the copied cells, from this range's top-left cell on.</summary>
         Public Function PasteSpecial(Paste As XlPasteType) As Object
             Dim source = CType(Application.Clipboard, Range)
-            For r = 0 To source.cells.RowCount() - 1
-                For c = 0 To source.cells.ColumnCount() - 1
+            For c = 0 To source.cells.ColumnCount() - 1
+                If Paste = XlPasteType.xlPasteColumnWidths Then
+                    worksheet.Sheet.Column(Column + c).Width = source.worksheet.Sheet.Column(source.Column + c).Width
+                    Continue For
+                End If
+                For r = 0 To source.cells.RowCount() - 1
                     Dim from = source.worksheet.Sheet.Cell(source.Row + r, source.Column + c)
                     Dim target = worksheet.Sheet.Cell(Row + r, Column + c)
-                    If Paste = XlPasteType.xlPasteColumnWidths Then
-                        target.WorksheetColumn().Width = from.WorksheetColumn().Width
-                    Else
-                        target.Value = from.Value
-                        target.Style.NumberFormat = from.Style.NumberFormat
-                    End If
+                    target.Value = from.Value
+                    target.Style.NumberFormat = from.Style.NumberFormat
                 Next
             Next
             Return True
@@ -206,7 +206,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Puts a picture of the cells, their shown text and sizes, on the clipboard.</summary>
         Public Function CopyPicture(Appearance As XlPictureAppearance, Format As XlCopyPictureFormat) As Object
-            Application.Clipboard = New Picture(worksheet.Sheet, cells)
+            Application.Clipboard = New Picture(cells)
             Return True
         End Function
     End Class
@@ -231,45 +231,41 @@ Namespace Microsoft.Office.Interop.Excel
         Friend ReadOnly Widths As Double()
         Friend ReadOnly Heights As Double()
 
-        Friend Sub New(sheet As IXLWorksheet, cells As IXLRange)
+        Friend Sub New(cells As IXLRange)
             Dim first = cells.RangeAddress.FirstAddress
             ReDim Texts(cells.RowCount() - 1, cells.ColumnCount() - 1)
             For r = 0 To cells.RowCount() - 1
                 For c = 0 To cells.ColumnCount() - 1
-                    Texts(r, c) = sheet.Cell(first.RowNumber + r, first.ColumnNumber + c).GetFormattedString()
+                    Texts(r, c) = cells.Cell(r + 1, c + 1).GetFormattedString()
                 Next
             Next
-            Widths = Enumerable.Range(first.ColumnNumber, cells.ColumnCount()).Select(Function(c) Range.ColumnPoints(sheet, c)).ToArray()
-            Heights = Enumerable.Range(first.RowNumber, cells.RowCount()).Select(Function(r) sheet.Row(r).Height).ToArray()
+            Widths = Enumerable.Range(first.ColumnNumber, cells.ColumnCount()).Select(Function(c) Range.ColumnPoints(cells.Worksheet, c)).ToArray()
+            Heights = Enumerable.Range(first.RowNumber, cells.RowCount()).Select(Function(r) cells.Worksheet.Row(r).Height).ToArray()
         End Sub
     End Class
 
     Public Class ChartObjects
-        Private ReadOnly worksheet As Worksheet
+        Private ReadOnly application As Application
 
-        Friend Sub New(worksheet As Worksheet)
-            Me.worksheet = worksheet
+        Friend Sub New(application As Application)
+            Me.application = application
         End Sub
 
-        ''' <summary>A new chart at this place and size, in points.</summary>
+        ''' <summary>A new chart of this size, in points; where it stands changes nothing in its export.</summary>
         Public Function Add(Left As Double, Top As Double, Width As Double, Height As Double) As ChartObject
-            Dim chartObject As New ChartObject(worksheet, New Chart(worksheet.Workbook.Parent, Width, Height))
-            worksheet.Charts.Add(chartObject)
-            Return chartObject
+            Return New ChartObject(New Chart(application, Width, Height))
         End Function
     End Class
 
     Public Class ChartObject
-        Private ReadOnly worksheet As Worksheet
         Public ReadOnly Property Chart As Chart
 
-        Friend Sub New(worksheet As Worksheet, chart As Chart)
-            Me.worksheet = worksheet
+        Friend Sub New(chart As Chart)
             Me.Chart = chart
         End Sub
 
+        ''' <summary>A chart lives only in this object (ClosedXML writes no charts), so nothing else holds it.</summary>
         Public Sub Delete()
-            worksheet.Charts.Remove(Me)
         End Sub
     End Class
 
