@@ -27,6 +27,19 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub WorkbookNotOpenInTheSharedExcelIsOpenedThroughTheMoniker()
+        Using s As New Session()
+            IO.File.Copy(s.InFolder("book.xlsx"), s.InFolder("second.xlsx"))
+            Assert.Equal("""other""", s.Evaluate("excel_OUT(""book.xlsx"",2,""A1"")"))
+            Assert.Equal("""other""", s.Evaluate("excel_OUT(""second.xlsx"",2,""A1"")"))
+            Assert.Equal("1", s.Evaluate("excel_QUIT(""yes"",""no"",""book.xlsx"")"))
+            Assert.Equal("""other""", s.Evaluate("excel_OUT(""book.xlsx"",2,""A1"")"))
+            Assert.Equal("1", s.Evaluate("excel_QUIT(""no"",""yes"",""book.xlsx"")"))
+            Assert.Equal("""other""", s.Evaluate("excel_OUT(""book.xlsx"",2,""A1"")"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MissingWorkbookAndUnsavedWorksheetThrow()
         Using s As New Session()
             Dim missing = Assert.Throws(Of Exception)(Sub() s.Evaluate("excel_OUT(""nope.xlsx"",1,""A1"")"))

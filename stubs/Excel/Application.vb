@@ -39,11 +39,15 @@ Namespace Microsoft.Office.Interop.Excel
         Public Property DisplayAlerts As Boolean = True
         Public Property AutomationSecurity As Core.MsoAutomationSecurity
 
+        ''' <summary>The instances started and not quit, oldest first: COM's running object table.</summary>
+        Friend Shared ReadOnly Running As New List(Of Application)
+
         ''' <summary>What Range.Copy or Range.CopyPicture left: a Range or a Picture.</summary>
         Friend Clipboard As Object
 
         Public Sub New()
             Workbooks = New Workbooks(Me)
+            Running.Add(Me)
         End Sub
 
         ''' <summary>The window of the open workbook with this name.</summary>
@@ -56,6 +60,7 @@ Namespace Microsoft.Office.Interop.Excel
             For Each book As Workbook In Workbooks
                 book.Close(False)
             Next
+            Running.Remove(Me)
         End Sub
     End Class
 
@@ -104,7 +109,7 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbook
-        Private ReadOnly path As String
+        Friend ReadOnly Path As String
         Friend ReadOnly Book As ClosedXML.Excel.XLWorkbook
         Friend ActiveSheet As ClosedXML.Excel.IXLWorksheet
         Friend ReadOnly Window As New Window
