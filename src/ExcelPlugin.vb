@@ -95,10 +95,10 @@ Public Class ExcelPlugin
                     ' = 4 gives row 1, column 1, and i = 5 gives row 1, column 2.
                     cellINhLocal = i - (Fix(i / intVALUEcol) * intVALUEcol)
                     cellINvLocal = Fix(i / intVALUEcol)
-                    ' Double.TryParse uses the current culture, so the decimal symbol it accepts
-                    ' follows the system settings. Anything it rejects falls through to the text
-                    ' rules below.
-                    If Double.TryParse(valueIN(i), doubleValue) Then ' Check if value  is a double
+                    ' The worksheet's standard notation writes a point as the decimal symbol,
+                    ' whatever the system settings, so the invariant culture reads it. Anything it
+                    ' rejects falls through to the text rules below.
+                    If Double.TryParse(valueIN(i), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, doubleValue) Then ' Check if value  is a double
                         stringIN(cellINvLocal, cellINhLocal) = doubleValue
                     Else
                         ' Rules for non-numbers: a leading double quote marks plain text, and all
@@ -125,7 +125,7 @@ Public Class ExcelPlugin
             ReDim stringIN(0, 0)
             Dim value As Double
             ' Same rules as the matrix elements above.
-            If Double.TryParse(valueIN(0), value) Then ' Check if value  is a double
+            If Double.TryParse(valueIN(0), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, value) Then ' Check if value  is a double
                 stringIN(0, 0) = value
             Else
                 If valueIN(0).StartsWith(Chr(34)) Then
@@ -466,7 +466,7 @@ STopi:
                         ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826252 Then    '"#NUM!"
                             fOut(indexX) = Chr(34) & "#NUM!" & Chr(34)
                         Else
-                            fOut(indexX) = Chr(34) & valueOUT(colLocal + 1, rowLocal + 1).Text & Chr(34)
+                            fOut(indexX) = Chr(34) & SelRange.Cells(colLocal + 1, rowLocal + 1).Text & Chr(34)
                         End If
 
                     Else
@@ -737,7 +737,7 @@ STopi:
                         ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826252 Then    '"#NUM!"
                             fOut(indexX) = Chr(34) & "#NUM!" & Chr(34)
                         Else
-                            fOut(indexX) = Chr(34) & valueOUT(colLocal + 1, rowLocal + 1).Text & Chr(34)
+                            fOut(indexX) = Chr(34) & SelRangeOut.Cells(colLocal + 1, rowLocal + 1).Text & Chr(34)
                         End If
 
                     Else
@@ -819,6 +819,7 @@ STopi:
         Dim excel_OP_links As String = wb_list
 
 
+        Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
         Try
             Try
                 ' If EXCEL application is open,take Excel applicaton INFO and WorkBook INFO
@@ -936,7 +937,6 @@ STopi:
                 End If
             Loop
 
-            Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
             With SheetToActivate.ChartObjects
                 ' The chart object is placed and sized exactly over the range, so the exported
                 ' image has the range's size in points.
@@ -974,6 +974,7 @@ STopi:
             Return resultPath
 
         Catch ex As Exception
+            If AnchorRange IsNot Nothing Then AnchorRange.Delete()
 
             Dim resultTemp As String = ex.ToString
 
@@ -1149,6 +1150,7 @@ STopi:
             If item IsNot Nothing Then
                 sBuilder.Append(item)
             End If
+            sBuilder.Append("*/\*")
         Next
 
 
@@ -1164,6 +1166,7 @@ STopi:
 
 
         ' Create an image
+        Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
         Try
             Dim counter As Integer
             counter = 0
@@ -1186,7 +1189,6 @@ STopi:
                 End If
             Loop
 
-            Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
             With SheetToActivate.ChartObjects
                 AnchorRange = .Add(SheetToActivate.Range((rangeOUT)).Left, SheetToActivate.Range((rangeOUT)).Top, SheetToActivate.Range((rangeOUT)).Width, SheetToActivate.Range((rangeOUT)).Height)
             End With
@@ -1221,6 +1223,7 @@ STopi:
             resultPathX = Chr(34) & pathOUT & Chr(34)
 
         Catch ex As Exception
+            If AnchorRange IsNot Nothing Then AnchorRange.Delete()
 
             resultPathX = ex.ToString
 
@@ -1389,6 +1392,7 @@ STopi:
             If item IsNot Nothing Then
                 sBuilder.Append(item)
             End If
+            sBuilder.Append("*/\*")
         Next
 
 
@@ -1402,9 +1406,9 @@ STopi:
 
 
         ' Read CMU table
+        Dim SheetCMU As Microsoft.Office.Interop.Excel.Worksheet = Nothing
         Try
             ' LAYOUT ---- Create Sheet ---------------- Move To New SHEET - START
-            Dim SheetCMU As Microsoft.Office.Interop.Excel.Worksheet = Nothing
             ' Worksheets.Add with no arguments inserts the new sheet before the active one and
             ' makes it active.
             SheetCMU = WB.Worksheets.Add
@@ -1421,8 +1425,8 @@ STopi:
             rngFirstRowCMU.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
             rngFirstColumnCMU.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
 
-            rngFirstRowCMU.HorizontalAlignment = Excel.XlVAlign.xlVAlignCenter
-            rngFirstColumnCMU.HorizontalAlignment = Excel.XlVAlign.xlVAlignCenter
+            rngFirstRowCMU.VerticalAlignment = Excel.XlVAlign.xlVAlignCenter
+            rngFirstColumnCMU.VerticalAlignment = Excel.XlVAlign.xlVAlignCenter
 
             'copy and paste source ranges into target sheet
             SheetToActivate.Range((rangeOUT)).Copy(SheetCMU.Range("B2"))
@@ -1531,6 +1535,7 @@ STopi:
                 AnchorRange = Nothing
 
                 Dim rsltX As New List(Of Term)
+                SheetCMU.Delete()
                 Return resultPathX
             End Try
 
@@ -1563,6 +1568,7 @@ STopi:
             resultPathX = Chr(34) & pathOUT & Chr(34)
 
         Catch ex As Exception
+            If SheetCMU IsNot Nothing Then SheetCMU.Delete()
 
             resultPathX = ex.ToString
 
@@ -1698,6 +1704,7 @@ STopi:
                 ' Quit ends the whole Excel instance, not only this workbook.
                 EXCELmath.Quit()
                 EXCELmath = Nothing
+                GlobalVariables.excelMain = Nothing
             End If
 
 
@@ -1825,11 +1832,16 @@ STopi:
 
                     For Each w In wbc
                         Dim fNameOld As String = w.Name
-                        If wb_list_TEMP.Contains(fNameOld & "- opened") = True Then
-                            w.Close(True)
-                        ElseIf wb_list_TEMP.Contains(fNameOld & "- connected") = True Then
-                            w.Save()
-                        End If
+                        ' A workbook that fails to save is left as it is, and the rest are still
+                        ' saved.
+                        Try
+                            If wb_list_TEMP.Contains(fNameOld & "- opened") = True Then
+                                w.Close(True)
+                            ElseIf wb_list_TEMP.Contains(fNameOld & "- connected") = True Then
+                                w.Save()
+                            End If
+                        Catch ex As Exception
+                        End Try
                     Next
 
 
@@ -1908,9 +1920,10 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            ' A path containing a drive separator is used as given. Anything else is taken
-            ' relative to the folder of the worksheet file and must exist there.
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            ' A path containing a drive separator, or a share path starting with "\\", is used as
+            ' given. Anything else is taken relative to the folder of the worksheet file and must
+            ' exist there.
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -1962,7 +1975,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -2011,7 +2024,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -2079,7 +2092,7 @@ STopi:
                     If i < (valueIN_array.Length - 2) Then
                         cellINhLocal = i - (Fix(i / intVALUEcol) * intVALUEcol)
                         cellINvLocal = Fix(i / intVALUEcol)
-                        If Double.TryParse(valueIN_array(i), doubleValue) Then ' Check if value  is a double
+                        If Double.TryParse(valueIN_array(i), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, doubleValue) Then ' Check if value  is a double
                             valueIN(cellINvLocal, cellINhLocal) = doubleValue
                         Else
                             If valueIN_array(i).StartsWith(Chr(34)) Then
@@ -2096,7 +2109,7 @@ STopi:
             Else
                 ReDim valueIN(0, 0)
                 Dim value As Double
-                If Double.TryParse(valueIN_array(0), value) Then ' Check if value  is a double
+                If Double.TryParse(valueIN_array(0), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, value) Then ' Check if value  is a double
                     valueIN(0, 0) = value
                 Else
                     If valueIN_array(0).StartsWith(Chr(34)) Then
@@ -2137,7 +2150,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -2167,7 +2180,7 @@ STopi:
             pathOUT = pathOUT.Replace((Chr(34)), ("")).Replace("/", "\")
             'Can use path local, in case another path is used.
             '/ can't be used as path
-            If pathOUT.Contains(Chr(58) & Chr(92)) Then '':\"
+            If pathOUT.Contains(Chr(58) & Chr(92)) Or pathOUT.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 pathOUT = pathOUT
             ElseIf pathOUT.Contains(Chr(58) & Chr(47)) Then '':/"
                 pathOUT = pathOUT
@@ -2197,7 +2210,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -2225,7 +2238,7 @@ STopi:
             pathOUT = pathOUT.Replace((Chr(34)), ("")).Replace("/", "\")
             'Can use path local, in case another path is used.
             '/ can't be used as path
-            If pathOUT.Contains(Chr(58) & Chr(92)) Then '':\"
+            If pathOUT.Contains(Chr(58) & Chr(92)) Or pathOUT.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 pathOUT = pathOUT
             ElseIf pathOUT.Contains(Chr(58) & Chr(47)) Then '':/"
                 pathOUT = pathOUT
@@ -2255,7 +2268,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName
@@ -2283,7 +2296,7 @@ STopi:
             pathOUT = pathOUT.Replace((Chr(34)), ("")).Replace("/", "\")
             'Can use path local, in case another path is used.
             '/ can't be used as path
-            If pathOUT.Contains(Chr(58) & Chr(92)) Then '':\"
+            If pathOUT.Contains(Chr(58) & Chr(92)) Or pathOUT.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 pathOUT = pathOUT
             ElseIf pathOUT.Contains(Chr(58) & Chr(47)) Then '':/"
                 pathOUT = pathOUT
@@ -2333,7 +2346,7 @@ STopi:
             fileName = fileName.Replace("/", "\")
 
             Dim fFileNameLocalX As String = store.FileName
-            If fileName.Contains(Chr(58) & Chr(92)) Then '':\"
+            If fileName.Contains(Chr(58) & Chr(92)) Or fileName.StartsWith(Chr(92) & Chr(92)) Then '':\" or "\\"
                 fileName = fileName
             ElseIf fileName.Contains(Chr(58) & Chr(47)) Then '':/"
                 fileName = fileName

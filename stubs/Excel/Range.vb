@@ -6,13 +6,13 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Range
         Private ReadOnly worksheet As Worksheet
-        Private ReadOnly cells As IXLRange
+        Private ReadOnly area As IXLRange
         ' What Count counts: the cells, or for Rows and Columns the rows or the columns.
         Private ReadOnly countOf As String
 
-        Friend Sub New(worksheet As Worksheet, cells As IXLRange, Optional countOf As String = "cells")
+        Friend Sub New(worksheet As Worksheet, area As IXLRange, Optional countOf As String = "cells")
             Me.worksheet = worksheet
-            Me.cells = cells
+            Me.area = area
             Me.countOf = countOf
         End Sub
 
@@ -24,51 +24,65 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Row As Integer
             Get
-                Return cells.RangeAddress.FirstAddress.RowNumber
+                Return area.RangeAddress.FirstAddress.RowNumber
             End Get
         End Property
 
         Public ReadOnly Property Column As Integer
             Get
-                Return cells.RangeAddress.FirstAddress.ColumnNumber
+                Return area.RangeAddress.FirstAddress.ColumnNumber
             End Get
         End Property
 
         Public ReadOnly Property Rows As Range
             Get
-                Return New Range(worksheet, cells, "rows")
+                Return New Range(worksheet, area, "rows")
             End Get
         End Property
 
         Public ReadOnly Property Columns As Range
             Get
-                Return New Range(worksheet, cells, "columns")
+                Return New Range(worksheet, area, "columns")
             End Get
         End Property
 
         Public ReadOnly Property Count As Integer
             Get
-                If countOf = "rows" Then Return cells.RowCount()
-                If countOf = "columns" Then Return cells.ColumnCount()
-                Return cells.RowCount() * cells.ColumnCount()
+                If countOf = "rows" Then Return area.RowCount()
+                If countOf = "columns" Then Return area.ColumnCount()
+                Return area.RowCount() * area.ColumnCount()
+            End Get
+        End Property
+
+        ''' <summary>The one cell at this row and column, counted from 1 within the range.</summary>
+        Public ReadOnly Property Cells(RowIndex As Integer, ColumnIndex As Integer) As Range
+            Get
+                Return New Range(worksheet, area.Cell(RowIndex, ColumnIndex).AsRange())
+            End Get
+        End Property
+
+        ''' <summary>The top-left cell's shown text.</summary>
+        Public ReadOnly Property Text As Object
+            Get
+                Return area.FirstCell().GetFormattedString()
             End Get
         End Property
 
         ''' <summary>The same top-left cell spanning the given size; an omitted size stays as it is.</summary>
         Public Function Resize(Optional RowSize As Object = Nothing, Optional ColumnSize As Object = Nothing) As Range
-            Dim rowCount = If(RowSize Is Nothing, cells.RowCount(), CInt(RowSize))
-            Dim columnCount = If(ColumnSize Is Nothing, cells.ColumnCount(), CInt(ColumnSize))
+            Dim rowCount = If(RowSize Is Nothing, area.RowCount(), CInt(RowSize))
+            Dim columnCount = If(ColumnSize Is Nothing, area.ColumnCount(), CInt(ColumnSize))
             Return New Range(worksheet, worksheet.Sheet.Range(Row, Column, Row + rowCount - 1, Column + columnCount - 1))
         End Function
 
         ''' <summary>One cell's bare value, or a 1-based rows x cols array of them.</summary>
         Public ReadOnly Property Value As Object
             Get
-                If Count = 1 Then Return ComValue(cells.FirstCell().Value)
-                Dim values = Array.CreateInstance(GetType(Object), {cells.RowCount(), cells.ColumnCount()}, {1, 1})
-                For r = 1 To cells.RowCount()
-                    For c = 1 To cells.ColumnCount()
-                        values.SetValue(ComValue(cells.Cell(r, c).Value), r, c)
+                If Count = 1 Then Return ComValue(area.FirstCell().Value)
+                Dim values = Array.CreateInstance(GetType(Object), {area.RowCount(), area.ColumnCount()}, {1, 1})
+                For r = 1 To area.RowCount()
+                    For c = 1 To area.ColumnCount()
+                        values.SetValue(ComValue(area.Cell(r, c).Value), r, c)
                     Next
                 Next
                 Return values
@@ -141,13 +155,13 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Width As Double
             Get
-                Return Enumerable.Range(Column, cells.ColumnCount()).Sum(Function(c) ColumnPoints(worksheet.Sheet, c))
+                Return Enumerable.Range(Column, area.ColumnCount()).Sum(Function(c) ColumnPoints(worksheet.Sheet, c))
             End Get
         End Property
 
         Public ReadOnly Property Height As Double
             Get
-                Return Enumerable.Range(Row, cells.RowCount()).Sum(Function(r) worksheet.Sheet.Row(r).Height)
+                Return Enumerable.Range(Row, area.RowCount()).Sum(Function(r) worksheet.Sheet.Row(r).Height)
             End Get
         End Property
 
@@ -158,19 +172,25 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Font As Font
             Get
-                Return New Font(cells)
+                Return New Font(area)
             End Get
         End Property
 
         Public WriteOnly Property HorizontalAlignment As Object
             Set(value As Object)
-                cells.Style.Alignment.Horizontal = If(CInt(value) = XlHAlign.xlHAlignCenter, XLAlignmentHorizontalValues.Center, XLAlignmentHorizontalValues.General)
+                area.Style.Alignment.Horizontal = If(CInt(value) = XlHAlign.xlHAlignCenter, XLAlignmentHorizontalValues.Center, XLAlignmentHorizontalValues.General)
+            End Set
+        End Property
+
+        Public WriteOnly Property VerticalAlignment As Object
+            Set(value As Object)
+                area.Style.Alignment.Vertical = If(CInt(value) = XlVAlign.xlVAlignCenter, XLAlignmentVerticalValues.Center, XLAlignmentVerticalValues.Bottom)
             End Set
         End Property
 
         Public WriteOnly Property ColumnWidth As Object
             Set(value As Object)
-                For c = Column To Column + cells.ColumnCount() - 1
+                For c = Column To Column + area.ColumnCount() - 1
                     worksheet.Sheet.Column(c).Width = CDbl(value)
                 Next
             End Set
@@ -181,7 +201,7 @@ Namespace Microsoft.Office.Interop.Excel
             If Destination Is Nothing Then
                 Application.Clipboard = Me
             Else
-                CType(Destination, Range).cells.FirstCell().CopyFrom(cells)
+                CType(Destination, Range).area.FirstCell().CopyFrom(area)
             End If
             Return True
         End Function
@@ -189,12 +209,12 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>Pastes from the copied cells, from this range's top-left cell on.</summary>
         Public Function PasteSpecial(Paste As XlPasteType) As Object
             Dim source = CType(Application.Clipboard, Range)
-            For c = 0 To source.cells.ColumnCount() - 1
+            For c = 0 To source.area.ColumnCount() - 1
                 If Paste = XlPasteType.xlPasteColumnWidths Then
                     worksheet.Sheet.Column(Column + c).Width = source.worksheet.Sheet.Column(source.Column + c).Width
                     Continue For
                 End If
-                For r = 0 To source.cells.RowCount() - 1
+                For r = 0 To source.area.RowCount() - 1
                     Dim from = source.worksheet.Sheet.Cell(source.Row + r, source.Column + c)
                     Dim target = worksheet.Sheet.Cell(Row + r, Column + c)
                     target.Value = from.Value
@@ -206,7 +226,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Puts a picture of the cells, their shown text and sizes, on the clipboard.</summary>
         Public Function CopyPicture(Appearance As XlPictureAppearance, Format As XlCopyPictureFormat) As Object
-            Application.Clipboard = New Picture(cells)
+            Application.Clipboard = New Picture(area)
             Return True
         End Function
     End Class
