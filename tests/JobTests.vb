@@ -11,13 +11,7 @@ Public Class JobTests
             Assert.Equal("note", saved.Cell("C2").Value.GetText())
             Assert.Equal("B2*2", saved.Cell("D2").FormulaA1)
             ' The worksheet's notation keeps a point as the decimal symbol on a comma-decimal system.
-            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Try
-                Assert.Equal("1", s.Evaluate("excel_IN(""yes"",""book.xlsx"",""Data"",""B3"",mat(1.5,0.25,1,2))"))
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = culture
-            End Try
+            Assert.Equal("1", s.EvaluateIn("de-DE", "excel_IN(""yes"",""book.xlsx"",""Data"",""B3"",mat(1.5,0.25,1,2))"))
             Assert.Equal(1.5, s.SavedData().Cell("B3").Value.GetNumber())
         End Using
     End Sub
@@ -41,13 +35,7 @@ Public Class JobTests
                                    data.Cell("B1").FormulaA1 = "A1*2"
                                End Sub)
             Assert.Equal("mat(7,14,1,2)", s.Evaluate("excel_IO(""book.xlsx"",1,""A1"",7,""A1:B1"")"))
-            Dim culture = Threading.Thread.CurrentThread.CurrentCulture
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Try
-                Assert.Equal("mat(0.5,1,1,2)", s.Evaluate("excel_IO(""book.xlsx"",1,""A1"",0.5,""A1:B1"")"))
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = culture
-            End Try
+            Assert.Equal("mat(0.5,1,1,2)", s.EvaluateIn("de-DE", "excel_IO(""book.xlsx"",1,""A1"",0.5,""A1:B1"")"))
         End Using
     End Sub
 

@@ -33,6 +33,17 @@ Public Class Session
         Return If(shown = line, Nothing, shown.Substring(line.Length + 3))
     End Function
 
+    ''' <summary>As Evaluate, with the system set to the given culture for this line only.</summary>
+    Public Function EvaluateIn(culture As String, line As String) As String
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+        Try
+            Return Evaluate(line)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
+    End Function
+
     ''' <summary>The Data sheet as it stands in the file on disk.</summary>
     Public Function SavedData() As IXLWorksheet
         Return New XLWorkbook(New IO.MemoryStream(IO.File.ReadAllBytes(InFolder("book.xlsx")))).Worksheet("Data")
