@@ -34,7 +34,6 @@ Public Class ExcelPlugin
         Dim EXCELmath As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim WB As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim fNameOld As String
-        Dim excel_OP_links As String
         Dim resultTemp As String
 
         ' Excel - input / output
@@ -152,7 +151,6 @@ Public Class ExcelPlugin
         ' Workbooks are looked up by file name only. An open workbook with the same name from
         ' another folder is taken as this file.
         fNameOld = (System.IO.Path.GetFileName(fileName))
-        excel_OP_links = wb_list
 
         ' Connection order: reuse the shared instance, otherwise attach to a running Excel
         ' process, otherwise start a new instance. Any failure in these steps falls back to
@@ -273,7 +271,6 @@ STopi:
             End If
 
             ' Input
-            SelRangeIn = SheetToActivate.Range(cellIN)
             ' Resize keeps the top-left cell of cellIN and spans the size of the array. Example:
             ' cellIN "B2" with a 2 x 3 array targets B2:D3.
             SelRangeIn = SheetToActivate.Range(cellIN).Resize(stringIN.GetLength(0), stringIN.GetLength(1))
@@ -310,7 +307,6 @@ STopi:
         Dim EXCELmath As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim WB As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
 
         Dim intRelRowEnd As Integer
@@ -571,7 +567,6 @@ STopi:
         Dim WB As Microsoft.Office.Interop.Excel.Workbook = Nothing
 
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
 
         'Input
@@ -673,7 +668,6 @@ STopi:
 
 
             'Define range
-            SelRangeIn = SheetToActivate.Range(cellIN)
 
 
             ' Top-left cell of cellIN, spanned to the size of valueIN.
@@ -816,7 +810,6 @@ STopi:
         Dim EXCELmath As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim WB As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
 
         Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
@@ -954,7 +947,6 @@ STopi:
                 AnchorRange.Delete()
                 oGraph = Nothing
                 AnchorRange = Nothing
-                Dim rsltX As New List(Of Term)
                 Dim resultPathX As String = ""
                 Return resultPathX
             End Try
@@ -1012,7 +1004,6 @@ STopi:
             Throw New System.Exception("File doesn't exist" + fileName)
         End If
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
         ' Same connection order as excel_in, but with no surrounding Try, so an error in the
         ' moniker fallback propagates.
@@ -1204,7 +1195,6 @@ STopi:
                 oGraph = Nothing
                 AnchorRange = Nothing
 
-                Dim rsltX As New List(Of Term)
                 Return resultPathX
             End Try
 
@@ -1258,7 +1248,6 @@ STopi:
             Throw New System.Exception("File doesn't exist" + fileName)
         End If
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
         Try
             ' If EXCEL application is open,take Excel applicaton INFO and WorkBook INFO
@@ -1534,7 +1523,6 @@ STopi:
                 oGraph = Nothing
                 AnchorRange = Nothing
 
-                Dim rsltX As New List(Of Term)
                 SheetCMU.Delete()
                 Return resultPathX
             End Try
@@ -1634,7 +1622,6 @@ STopi:
         Dim EXCELmath As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim WB As Microsoft.Office.Interop.Excel.Workbook = Nothing
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
-        Dim excel_OP_links As String = wb_list
 
 
         Try
@@ -2001,7 +1988,6 @@ STopi:
             Dim myTermsX As New List(Of Term)
             myTermsX = excel_out(quit, close, save, fileName, sheetName, rangeOut)
 
-            Dim idx As Integer = myTermsX.Count
             ' The assembled terms, including any mat term, pass through Decision.Preprocessing
             ' before becoming the result.
             result = Decision.Preprocessing((myTermsX.ToArray), store)
@@ -2130,7 +2116,6 @@ STopi:
             Dim myTermsX As New List(Of Term)
             myTermsX = excel_IO(save, quit, close, fileName, sheetName, cellIN, valueIN, rangeOut)
 
-            Dim idx As Integer = myTermsX.Count
             result = Decision.Preprocessing((myTermsX.ToArray), store)
 
             If GlobalVariables.excelMain IsNot Nothing Then
