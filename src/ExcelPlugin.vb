@@ -22,7 +22,7 @@ Public Class ExcelPlugin
     ''' Filled by Initialize and returned by TermsHandled.
     ''' </summary>
     Private termInfos() As TermInfo
-    Private asseblyInfos() As AssemblyInfo
+    Private assemblyInfos() As AssemblyInfo
 
     ''' <summary>
     ''' Writes one value or a matrix into a sheet, starting at cellIN. valueINtemp is the worksheet
@@ -251,7 +251,7 @@ Public Class ExcelPlugin
                 For Each objSheet In WB.Worksheets
                     If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                         SheetToActivate = objSheet
-                        GoTo STopi
+                        GoTo SheetFound
                     End If
                 Next
             Else
@@ -259,10 +259,10 @@ Public Class ExcelPlugin
                 ' range tests still reject the input.
                 If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                     SheetToActivate = WB.Worksheets(intSheet)
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             End If
-STopi:
+SheetFound:
 
             ' A sheet that is not found raises the same "File doesn't exist" message as a missing
             ' file.
@@ -384,16 +384,16 @@ STopi:
                 For Each objSheet In WB.Worksheets
                     If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                         SheetToActivate = objSheet
-                        GoTo STopi
+                        GoTo SheetFound
                     End If
                 Next
             Else
                 If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                     SheetToActivate = WB.Worksheets(intSheet)
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             End If
-STopi:
+SheetFound:
 
             If SheetToActivate Is Nothing Then
                 Throw New System.Exception("File doesn't exist" + fileName)
@@ -406,7 +406,7 @@ STopi:
             'OUTPUT
             intRelColumnEnd = SelRange.Columns.Count
             intRelRowEnd = SelRange.Rows.Count
-            Dim intVALUEtotALt As Integer = intRelColumnEnd * intRelRowEnd
+            Dim intVALUEtotal As Integer = intRelColumnEnd * intRelRowEnd
 
 
 
@@ -414,7 +414,7 @@ STopi:
             ' case. For several cells it is replaced by the array Range.Value returns.
             Dim valueOUT((intRelRowEnd), (intRelColumnEnd))
             ' Output
-            If intVALUEtotALt > 1 Then
+            If intVALUEtotal > 1 Then
                 ' Range.Value of a multi-cell range is a 1-based Object(,) of size rows x cols.
                 valueOUT = SelRange.Value
             Else
@@ -423,7 +423,7 @@ STopi:
             End If
 
             Dim fSTRING As String = ""
-            Dim fOut As String() = New String((intVALUEtotALt - 1)) {}
+            Dim fOut As String() = New String((intVALUEtotal - 1)) {}
             Dim indexX As Integer = 0
 
             ' The loop variable only counts iterations, and cells are read by index. In the
@@ -431,7 +431,7 @@ STopi:
             ' after the first.
             For Each item In valueOUT
 
-                If indexX < intVALUEtotALt Then
+                If indexX < intVALUEtotal Then
                     Dim rowLocal As Integer
                     Dim colLocal As Integer
                     ' rowLocal = indexX mod cols and colLocal = indexX \ cols, so
@@ -650,16 +650,16 @@ STopi:
                 For Each objSheet In WB.Worksheets
                     If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                         SheetToActivate = objSheet
-                        GoTo STopi
+                        GoTo SheetFound
                     End If
                 Next
             Else
                 If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                     SheetToActivate = WB.Worksheets(intSheet)
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             End If
-STopi:
+SheetFound:
 
             If SheetToActivate Is Nothing Then
                 Throw New System.Exception("File doesn't exist" + fileName)
@@ -684,14 +684,14 @@ STopi:
 
             intRelColumnEnd = SelRangeOut.Columns.Count
             intRelRowEnd = SelRangeOut.Rows.Count
-            Dim intVALUEtotALt As Integer = intRelColumnEnd * intRelRowEnd
+            Dim intVALUEtotal As Integer = intRelColumnEnd * intRelRowEnd
 
 
             'OUTPUT
 
             Dim valueOUT(intRelRowEnd, intRelColumnEnd)
             ' Output
-            If intVALUEtotALt > 1 Then
+            If intVALUEtotal > 1 Then
                 valueOUT = SelRangeOut.Value
             Else
                 valueOUT(1, 1) = SelRangeOut.Value
@@ -699,12 +699,12 @@ STopi:
 
 
             Dim fSTRING As String = ""
-            Dim fOut As String() = New String((intVALUEtotALt - 1)) {}
+            Dim fOut As String() = New String((intVALUEtotal - 1)) {}
             Dim indexX As Integer = 0
 
             For Each item In valueOUT
 
-                If indexX < intVALUEtotALt Then
+                If indexX < intVALUEtotal Then
                     Dim rowLocal As Integer
                     Dim colLocal As Integer
                     ' Same row-by-row walk as in excel_out.
@@ -891,16 +891,16 @@ STopi:
                 For Each objSheet In WB.Worksheets
                     If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                         SheetToActivate = objSheet
-                        GoTo STopi
+                        GoTo SheetFound
                     End If
                 Next
             Else
                 If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                     SheetToActivate = WB.Worksheets(intSheet)
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             End If
-STopi:
+SheetFound:
 
             If SheetToActivate Is Nothing Then
                 Throw New System.Exception("File doesn't exist" + fileName)
@@ -1081,16 +1081,16 @@ STopi:
             For Each objSheet In WB.Worksheets
                 If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                     SheetToActivate = objSheet
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             Next
         Else
             If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                 SheetToActivate = WB.Worksheets(intSheet)
-                GoTo STopi
+                GoTo SheetFound
             End If
         End If
-STopi:
+SheetFound:
 
         If SheetToActivate Is Nothing Then
             Throw New System.Exception("File doesn't exist" + fileName)
@@ -1106,13 +1106,13 @@ STopi:
         Dim intRelColumnEnd = SelRange.Columns.Count
         Dim intRelRowEnd = SelRange.Rows.Count
 
-        Dim intVALUEtotALt As Integer = intRelColumnEnd * intRelRowEnd
+        Dim intVALUEtotal As Integer = intRelColumnEnd * intRelRowEnd
 
         ' Bounds as in excel_out, so (1, 1) exists for a single cell.
         Dim valueOUT(intRelRowEnd, intRelColumnEnd)
 
         ' Output
-        If intVALUEtotALt > 1 Then
+        If intVALUEtotal > 1 Then
             valueOUT = SelRange.Value
         Else
             valueOUT(1, 1) = SelRange.Value
@@ -1324,16 +1324,16 @@ STopi:
             For Each objSheet In WB.Worksheets
                 If objSheet.Name.Equals(sheetName.Replace(Chr(34), "")) Then
                     SheetToActivate = objSheet
-                    GoTo STopi
+                    GoTo SheetFound
                 End If
             Next
         Else
             If Integer.TryParse(sheetName, intSheet) And intSheet > 0 And intSheet <= WB.Worksheets.Count Then
                 SheetToActivate = WB.Worksheets(intSheet)
-                GoTo STopi
+                GoTo SheetFound
             End If
         End If
-STopi:
+SheetFound:
 
         If SheetToActivate Is Nothing Then
             Throw New System.Exception("File doesn't exist" + fileName)
@@ -1349,12 +1349,12 @@ STopi:
         Dim intRelColumnEnd = SelRange.Columns.Count
         Dim intRelRowEnd = SelRange.Rows.Count
 
-        Dim intVALUEtotALt As Integer = intRelColumnEnd * intRelRowEnd
+        Dim intVALUEtotal As Integer = intRelColumnEnd * intRelRowEnd
 
         Dim valueOUT(intRelRowEnd, intRelColumnEnd)
 
         ' Output
-        If intVALUEtotALt > 1 Then
+        If intVALUEtotal > 1 Then
             valueOUT = SelRange.Value
         Else
             valueOUT(1, 1) = SelRange.Value
@@ -1716,7 +1716,7 @@ STopi:
     ''' </remarks>
     Public ReadOnly Property Dependences As SMath.Manager.AssemblyInfo() Implements IPluginInfo.Dependences
         Get
-            Return asseblyInfos
+            Return assemblyInfos
         End Get
     End Property
 
@@ -1771,7 +1771,7 @@ STopi:
                                     FunctionSections.Unknown, True)
             }
         ' Dependency reported through Dependences.
-        asseblyInfos = New AssemblyInfo() _
+        assemblyInfos = New AssemblyInfo() _
           {
              New AssemblyInfo(
                 "Smath Studio",
