@@ -432,64 +432,64 @@ SheetFound:
             For Each item In valueOUT
 
                 If indexX < intVALUEtotal Then
-                    Dim rowLocal As Integer
                     Dim colLocal As Integer
-                    ' rowLocal = indexX mod cols and colLocal = indexX \ cols, so
-                    ' valueOUT(colLocal + 1, rowLocal + 1) walks the range row by row. Example for
-                    ' 2 rows x 3 columns: indexX = 4 gives rowLocal 1 and colLocal 1, which reads
+                    Dim rowLocal As Integer
+                    ' colLocal = indexX mod cols and rowLocal = indexX \ cols, so
+                    ' valueOUT(rowLocal + 1, colLocal + 1) walks the range row by row. Example for
+                    ' 2 rows x 3 columns: indexX = 4 gives colLocal 1 and rowLocal 1, which reads
                     ' valueOUT(2, 2).
-                    rowLocal = indexX - (Fix(indexX / intRelColumnEnd) * intRelColumnEnd)
-                    colLocal = Fix(indexX / intRelColumnEnd)
+                    colLocal = indexX - (Fix(indexX / intRelColumnEnd) * intRelColumnEnd)
+                    rowLocal = Fix(indexX / intRelColumnEnd)
 
-                    Dim itemCell = (valueOUT(colLocal + 1, rowLocal + 1))  ' valueOUT have index 1
+                    Dim itemCell = (valueOUT(rowLocal + 1, colLocal + 1))  ' valueOUT have index 1
 
                     ' Empty cells come back as Nothing and are returned as 0.
                     If itemCell = Nothing Then
                         fOut(indexX) = "0"
-                    ElseIf valueOUT(colLocal + 1, rowLocal + 1).GetType = GetType(Int32) Then
-                        If valueOUT(colLocal + 1, rowLocal + 1) = -2146826288 Then  '"#NULL!"
+                    ElseIf valueOUT(rowLocal + 1, colLocal + 1).GetType = GetType(Int32) Then
+                        If valueOUT(rowLocal + 1, colLocal + 1) = -2146826288 Then  '"#NULL!"
                             fOut(indexX) = Chr(34) & "#NULL!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826246 Then '"#N/A"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826246 Then '"#N/A"
                             fOut(indexX) = Chr(34) & "#N/A" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826281 Then '"#DIV/0!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826281 Then '"#DIV/0!"
                             fOut(indexX) = Chr(34) & "#DIV/0!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826273 Then  '"#VALUE!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826273 Then  '"#VALUE!"
                             fOut(indexX) = Chr(34) & "#VALUE!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826265 Then   '"#REF!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826265 Then   '"#REF!"
                             fOut(indexX) = Chr(34) & "#REF!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826259 Then  '"#NAME?"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826259 Then  '"#NAME?"
                             fOut(indexX) = Chr(34) & "#NAME?" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826252 Then    '"#NUM!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826252 Then    '"#NUM!"
                             fOut(indexX) = Chr(34) & "#NUM!" & Chr(34)
                         Else
-                            fOut(indexX) = Chr(34) & SelRange.Cells(colLocal + 1, rowLocal + 1).Text & Chr(34)
+                            fOut(indexX) = Chr(34) & SelRange.Cells(rowLocal + 1, colLocal + 1).Text & Chr(34)
                         End If
 
                     Else
                         ' Numbers go through ToString in the current culture. The two replacements
                         ' turn exponent notation into an SMath power. Example: 1.5E-05 becomes
                         ' "1.5*10^-05".
-                        If IsNumeric(valueOUT(colLocal + 1, rowLocal + 1).ToString) = True Then
-                            fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                        If IsNumeric(valueOUT(rowLocal + 1, colLocal + 1).ToString) = True Then
+                            fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                             fSTRING = fSTRING.Replace(Chr(69) & Chr(45), "*10^-")
                             fSTRING = fSTRING.Replace(Chr(69) & Chr(43), "*10^")
                             ' Adjusts the decimal symbol and argument separator between the system
                             ' settings and the SMath settings passed here, so the string parses in
                             ' the worksheet.
                             fOut(indexX) = Converter.CorrectExpressionString(fSTRING, GlobalParams.DecimalSymbolSystem, GlobalParams.DecimalSymbol, GlobalParams.ArgumentsSeparatorSystem, GlobalParams.ArgumentsSeparator)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1).ToString.Contains("*'") Then
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1).ToString.Contains("*'") Then
                             ' Text containing "*'" is read as an expression only when the part
                             ' before the first "*'" is numeric. InStr is 1-based, so InStr - 1 is
                             ' the length of that prefix. Example: "2.5*'m" gives InStr 4 and
                             ' prefix "2.5". "*'m" gives an empty prefix, which IsNumeric rejects,
                             ' so it stays text.
-                            If IsNumeric(valueOUT(colLocal + 1, rowLocal + 1).ToString.Substring(0, (InStr((valueOUT(colLocal + 1, rowLocal + 1).ToString), "*'") - 1))) = True Then
-                                fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                            If IsNumeric(valueOUT(rowLocal + 1, colLocal + 1).ToString.Substring(0, (InStr((valueOUT(rowLocal + 1, colLocal + 1).ToString), "*'") - 1))) = True Then
+                                fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                                 fSTRING = fSTRING.Replace(Chr(69) & Chr(45), "*10^-")
                                 fSTRING = fSTRING.Replace(Chr(69) & Chr(43), "*10^")
                                 fOut(indexX) = Converter.CorrectExpressionString(fSTRING, GlobalParams.DecimalSymbolSystem, GlobalParams.DecimalSymbol, GlobalParams.ArgumentsSeparatorSystem, GlobalParams.ArgumentsSeparator)
                             Else
-                                fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                                fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                                 fSTRING = fSTRING.Replace(Chr(34), ("″")) ' Replace speach marks with diferent version  – ″
                                 ' An empty text cell returns 0, like an empty cell.
                                 If fSTRING = "" Then
@@ -502,7 +502,7 @@ SheetFound:
                         Else
                             ' Other values, such as text and dates, return their ToString inside
                             ' double quotes.
-                            fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                            fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                             fSTRING = fSTRING.Replace(Chr(34), ("″")) ' Replace speach marks with diferent version  – ″
                             If fSTRING = "" Then
                                 fSTRING = "0"
@@ -705,49 +705,49 @@ SheetFound:
             For Each item In valueOUT
 
                 If indexX < intVALUEtotal Then
-                    Dim rowLocal As Integer
                     Dim colLocal As Integer
+                    Dim rowLocal As Integer
                     ' Same row-by-row walk as in excel_out.
-                    rowLocal = indexX - (Fix(indexX / intRelColumnEnd) * intRelColumnEnd)
-                    colLocal = Fix(indexX / intRelColumnEnd)
+                    colLocal = indexX - (Fix(indexX / intRelColumnEnd) * intRelColumnEnd)
+                    rowLocal = Fix(indexX / intRelColumnEnd)
 
-                    Dim itemCell = (valueOUT(colLocal + 1, rowLocal + 1))  ' valueOUT have index 1
+                    Dim itemCell = (valueOUT(rowLocal + 1, colLocal + 1))  ' valueOUT have index 1
 
                     If itemCell = Nothing Then
                         fOut(indexX) = "0"
-                    ElseIf valueOUT(colLocal + 1, rowLocal + 1).GetType = GetType(Int32) Then
-                        If valueOUT(colLocal + 1, rowLocal + 1) = -2146826288 Then  '"#NULL!"
+                    ElseIf valueOUT(rowLocal + 1, colLocal + 1).GetType = GetType(Int32) Then
+                        If valueOUT(rowLocal + 1, colLocal + 1) = -2146826288 Then  '"#NULL!"
                             fOut(indexX) = Chr(34) & "#NULL!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826246 Then '"#N/A"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826246 Then '"#N/A"
                             fOut(indexX) = Chr(34) & "#N/A" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826281 Then '"#DIV/0!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826281 Then '"#DIV/0!"
                             fOut(indexX) = Chr(34) & "#DIV/0!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826273 Then  '"#VALUE!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826273 Then  '"#VALUE!"
                             fOut(indexX) = Chr(34) & "#VALUE!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826265 Then   '"#REF!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826265 Then   '"#REF!"
                             fOut(indexX) = Chr(34) & "#REF!" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826259 Then  '"#NAME?"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826259 Then  '"#NAME?"
                             fOut(indexX) = Chr(34) & "#NAME?" & Chr(34)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1) = -2146826252 Then    '"#NUM!"
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1) = -2146826252 Then    '"#NUM!"
                             fOut(indexX) = Chr(34) & "#NUM!" & Chr(34)
                         Else
-                            fOut(indexX) = Chr(34) & SelRangeOut.Cells(colLocal + 1, rowLocal + 1).Text & Chr(34)
+                            fOut(indexX) = Chr(34) & SelRangeOut.Cells(rowLocal + 1, colLocal + 1).Text & Chr(34)
                         End If
 
                     Else
-                        If IsNumeric(valueOUT(colLocal + 1, rowLocal + 1).ToString) = True Then
-                            fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                        If IsNumeric(valueOUT(rowLocal + 1, colLocal + 1).ToString) = True Then
+                            fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                             fSTRING = fSTRING.Replace(Chr(69) & Chr(45), "*10^-")
                             fSTRING = fSTRING.Replace(Chr(69) & Chr(43), "*10^")
                             fOut(indexX) = Converter.CorrectExpressionString(fSTRING, GlobalParams.DecimalSymbolSystem, GlobalParams.DecimalSymbol, GlobalParams.ArgumentsSeparatorSystem, GlobalParams.ArgumentsSeparator)
-                        ElseIf valueOUT(colLocal + 1, rowLocal + 1).ToString.Contains("*'") Then
-                            If IsNumeric(valueOUT(colLocal + 1, rowLocal + 1).ToString.Substring(0, (InStr((valueOUT(colLocal + 1, rowLocal + 1).ToString), "*'") - 1))) = True Then
-                                fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                        ElseIf valueOUT(rowLocal + 1, colLocal + 1).ToString.Contains("*'") Then
+                            If IsNumeric(valueOUT(rowLocal + 1, colLocal + 1).ToString.Substring(0, (InStr((valueOUT(rowLocal + 1, colLocal + 1).ToString), "*'") - 1))) = True Then
+                                fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                                 fSTRING = fSTRING.Replace(Chr(69) & Chr(45), "*10^-")
                                 fSTRING = fSTRING.Replace(Chr(69) & Chr(43), "*10^")
                                 fOut(indexX) = Converter.CorrectExpressionString(fSTRING, GlobalParams.DecimalSymbolSystem, GlobalParams.DecimalSymbol, GlobalParams.ArgumentsSeparatorSystem, GlobalParams.ArgumentsSeparator)
                             Else
-                                fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                                fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                                 fSTRING = fSTRING.Replace(Chr(34), ("″"))
                                 If fSTRING = "" Then
                                     fSTRING = "0"
@@ -757,7 +757,7 @@ SheetFound:
                                 fOut(indexX) = fSTRING
                             End If
                         Else
-                            fSTRING = valueOUT(colLocal + 1, rowLocal + 1).ToString
+                            fSTRING = valueOUT(rowLocal + 1, colLocal + 1).ToString
                             fSTRING = fSTRING.Replace(Chr(34), ("″"))
                             If fSTRING = "" Then
                                 fSTRING = "0"
