@@ -812,7 +812,7 @@ SheetFound:
         Dim fNameOld As String = (System.IO.Path.GetFileName(fileName))
 
 
-        Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
+        Dim oChartObject As Microsoft.Office.Interop.Excel.ChartObject
         Try
             Try
                 ' If EXCEL application is open,take Excel applicaton INFO and WorkBook INFO
@@ -933,10 +933,10 @@ SheetFound:
             With SheetToActivate.ChartObjects
                 ' The chart object is placed and sized exactly over the range, so the exported
                 ' image has the range's size in points.
-                AnchorRange = .Add(SheetToActivate.Range((rangeOUT)).Left, SheetToActivate.Range((rangeOUT)).Top, SheetToActivate.Range((rangeOUT)).Width, SheetToActivate.Range((rangeOUT)).Height)
+                oChartObject = .Add(SheetToActivate.Range((rangeOUT)).Left, SheetToActivate.Range((rangeOUT)).Top, SheetToActivate.Range((rangeOUT)).Width, SheetToActivate.Range((rangeOUT)).Height)
             End With
             Dim oGraph As Microsoft.Office.Interop.Excel.Chart
-            oGraph = AnchorRange.Chart
+            oGraph = oChartObject.Chart
             Try
                 ' Puts the picture that CopyPicture left on the clipboard into the chart.
                 oGraph.Paste()
@@ -944,9 +944,9 @@ SheetFound:
                 ' When the paste fails, the empty chart is still exported, and an empty string is
                 ' returned instead of the path.
                 oGraph.Export(pathOUT, "PNG")   'If chart is not available
-                AnchorRange.Delete()
+                oChartObject.Delete()
                 oGraph = Nothing
-                AnchorRange = Nothing
+                oChartObject = Nothing
                 Dim resultPathX As String = ""
                 Return resultPathX
             End Try
@@ -955,9 +955,9 @@ SheetFound:
             oGraph.Export(pathOUT, "PNG")
             ' Removing the chart object leaves the sheet as before. The workbook is not saved
             ' here.
-            AnchorRange.Delete()
+            oChartObject.Delete()
             oGraph = Nothing
-            AnchorRange = Nothing
+            oChartObject = Nothing
 
             Dim resultPath As String = ""
             ' Quoted so the worksheet receives the path as a string.
@@ -966,7 +966,7 @@ SheetFound:
             Return resultPath
 
         Catch ex As Exception
-            If AnchorRange IsNot Nothing Then AnchorRange.Delete()
+            If oChartObject IsNot Nothing Then oChartObject.Delete()
 
             Dim resultTemp As String = ex.ToString
 
@@ -984,12 +984,12 @@ SheetFound:
     ''' returned as text.
     ''' </summary>
     Private Function excel_img_new(connect As String, save As String, quit As String, fileName As String, sheetName As String, rangeOUT As String, pathOUT As String) As String
-        Dim exLLFile As String = Nothing  'Does not exist
+        Dim hash_OLD As String = Nothing  'Does not exist
         Dim hash_NEW As String = Nothing
         Try
-            ' A missing or unreadable record leaves exLLFile as Nothing. Nothing never equals a
+            ' A missing or unreadable record leaves hash_OLD as Nothing. Nothing never equals a
             ' computed hash, so the image is drawn.
-            exLLFile = (System.IO.File.ReadAllText(pathOUT & ".txt")) 'with hash
+            hash_OLD = (System.IO.File.ReadAllText(pathOUT & ".txt")) 'with hash
         Catch ex As Exception
 
         End Try
@@ -1121,13 +1121,13 @@ SheetFound:
         Dim resultPathX As String = ""
         Dim indexX As Integer = 0
 
-        Dim fNameR As String
+        Dim cellTopLeft As String
 
         ' The text before ":" is the top-left cell, and indR and indC are its sheet row and
         ' column.
-        fNameR = Split(rangeOUT, ":")(0)
-        Dim indR = SheetToActivate.Range((fNameR)).Row
-        Dim indC = SheetToActivate.Range((fNameR)).Column
+        cellTopLeft = Split(rangeOUT, ":")(0)
+        Dim indR = SheetToActivate.Range((cellTopLeft)).Row
+        Dim indC = SheetToActivate.Range((cellTopLeft)).Column
 
 
         Dim sBuilder As New System.Text.StringBuilder()
@@ -1151,13 +1151,13 @@ SheetFound:
 
         ' Unchanged content returns the quoted path without copying anything or touching the image
         ' file.
-        If hash_NEW = exLLFile Then
+        If hash_NEW = hash_OLD Then
             Return Chr(34) & pathOUT & Chr(34)
         End If
 
 
         ' Create an image
-        Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
+        Dim oChartObject As Microsoft.Office.Interop.Excel.ChartObject
         Try
             Dim counter As Integer
             counter = 0
@@ -1181,19 +1181,19 @@ SheetFound:
             Loop
 
             With SheetToActivate.ChartObjects
-                AnchorRange = .Add(SheetToActivate.Range((rangeOUT)).Left, SheetToActivate.Range((rangeOUT)).Top, SheetToActivate.Range((rangeOUT)).Width, SheetToActivate.Range((rangeOUT)).Height)
+                oChartObject = .Add(SheetToActivate.Range((rangeOUT)).Left, SheetToActivate.Range((rangeOUT)).Top, SheetToActivate.Range((rangeOUT)).Width, SheetToActivate.Range((rangeOUT)).Height)
             End With
             Dim oGraph As Microsoft.Office.Interop.Excel.Chart
-            oGraph = AnchorRange.Chart
+            oGraph = oChartObject.Chart
             Try
                 oGraph.Paste()
             Catch ex As Exception
                 ' After a failed paste, the hash record is not written, so the next call draws
                 ' again.
                 oGraph.Export(pathOUT, "PNG")   'If chart is not available
-                AnchorRange.Delete()
+                oChartObject.Delete()
                 oGraph = Nothing
-                AnchorRange = Nothing
+                oChartObject = Nothing
 
                 Return resultPathX
             End Try
@@ -1201,9 +1201,9 @@ SheetFound:
 
             'No need to save the file
             oGraph.Export(pathOUT, "PNG")
-            AnchorRange.Delete()
+            oChartObject.Delete()
             oGraph = Nothing
-            AnchorRange = Nothing
+            oChartObject = Nothing
 
 
             ' Written only after a successful export. A failed export keeps the older record,
@@ -1213,7 +1213,7 @@ SheetFound:
             resultPathX = Chr(34) & pathOUT & Chr(34)
 
         Catch ex As Exception
-            If AnchorRange IsNot Nothing Then AnchorRange.Delete()
+            If oChartObject IsNot Nothing Then oChartObject.Delete()
 
             resultPathX = ex.ToString
 
@@ -1230,10 +1230,10 @@ SheetFound:
     ''' "- 5 -" and "- 6 -" down the left and "- C -" and "- D -" across the top.
     ''' </summary>
     Private Function excel_img_hash(connect As String, save As String, quit As String, fileName As String, sheetName As String, rangeOUT As String, pathOUT As String) As String
-        Dim exLLFile As String = Nothing  'Does not exist
+        Dim hash_OLD As String = Nothing  'Does not exist
         Dim hash_NEW As String = Nothing
         Try
-            exLLFile = (System.IO.File.ReadAllText(pathOUT & ".txt")) 'with hash
+            hash_OLD = (System.IO.File.ReadAllText(pathOUT & ".txt")) 'with hash
         Catch ex As Exception
 
         End Try
@@ -1363,11 +1363,11 @@ SheetFound:
         Dim resultPathX As String = ""
         Dim indexX As Integer = 0
 
-        Dim fNameR As String
+        Dim cellTopLeft As String
 
-        fNameR = Split(rangeOUT, ":")(0)
-        Dim indR = SheetToActivate.Range((fNameR)).Row
-        Dim indC = SheetToActivate.Range((fNameR)).Column
+        cellTopLeft = Split(rangeOUT, ":")(0)
+        Dim indR = SheetToActivate.Range((cellTopLeft)).Row
+        Dim indC = SheetToActivate.Range((cellTopLeft)).Column
 
 
         Dim sBuilder As New System.Text.StringBuilder()
@@ -1389,7 +1389,7 @@ SheetFound:
 
 
         ' Comparing before the layout step means unchanged content adds no temporary sheet.
-        If hash_NEW = exLLFile Then
+        If hash_NEW = hash_OLD Then
             Return Chr(34) & pathOUT & Chr(34)
         End If
 
@@ -1508,20 +1508,20 @@ SheetFound:
                 End If
             Loop
 
-            Dim AnchorRange As Microsoft.Office.Interop.Excel.ChartObject
+            Dim oChartObject As Microsoft.Office.Interop.Excel.ChartObject
             With SheetCMU.ChartObjects
                 ' Sized from rngToCopyCMU, the same area as the copied picture.
-                AnchorRange = .Add(rngToCopyCMU.Left, rngToCopyCMU.Top, rngToCopyCMU.Width, rngToCopyCMU.Height)
+                oChartObject = .Add(rngToCopyCMU.Left, rngToCopyCMU.Top, rngToCopyCMU.Width, rngToCopyCMU.Height)
             End With
             Dim oGraph As Microsoft.Office.Interop.Excel.Chart
-            oGraph = AnchorRange.Chart
+            oGraph = oChartObject.Chart
             Try
                 oGraph.Paste()
             Catch ex As Exception
                 oGraph.Export(pathOUT, "PNG")   'If chart is not available
-                AnchorRange.Delete()
+                oChartObject.Delete()
                 oGraph = Nothing
-                AnchorRange = Nothing
+                oChartObject = Nothing
 
                 SheetCMU.Delete()
                 Return resultPathX
@@ -1530,9 +1530,9 @@ SheetFound:
 
             'No need to save the file
             oGraph.Export(pathOUT, "PNG")
-            AnchorRange.Delete()
+            oChartObject.Delete()
             oGraph = Nothing
-            AnchorRange = Nothing
+            oChartObject = Nothing
 
 
             ' Removes the temporary sheet after export, so the workbook keeps only its own sheets.
@@ -1875,7 +1875,7 @@ SheetFound:
             Return False
         End If
 
-        Dim InputTemp As String
+        Dim saveY As String
         Dim save As String
         Dim quit As String
         Dim fileName As String
@@ -1895,10 +1895,10 @@ SheetFound:
             close = "no"
 
             args(0) = Decision.Preprocessing(args(0), store)
-            InputTemp = Converter.ToStringStandard(args(0))
+            saveY = Converter.ToStringStandard(args(0))
             ' The first argument is the save choice. Quotes are stripped so it compares equal to
             ' "yes".
-            InputTemp = InputTemp.Replace((Chr(34)), (""))
+            saveY = saveY.Replace((Chr(34)), (""))
             save = "yes"
 
             args(1) = Decision.Preprocessing(args(1), store)
@@ -1939,9 +1939,9 @@ SheetFound:
             ' Quotes stay here too, since a leading quote marks an element as plain text.
             valueINtemp = Converter.ToStringStandard(args(4))
 
-            ' Positional: InputTemp reaches the save parameter of excel_in, so the first worksheet
+            ' Positional: saveY reaches the save parameter of excel_in, so the first worksheet
             ' argument decides whether the workbook is saved.
-            result = {New Term(excel_in(close, InputTemp, save, fileName, sheetName, cellIN, valueINtemp), TermType.Operand, 0)}
+            result = {New Term(excel_in(close, saveY, save, fileName, sheetName, cellIN, valueINtemp), TermType.Operand, 0)}
 
             If GlobalVariables.excelMain IsNot Nothing Then
                 ' The image routines turn alerts off, and each branch turns them back on for the
