@@ -183,9 +183,7 @@ Public Class ExcelPlugin
                         End If
                         WBndx = WBndx - 1
                     Loop
-                    Dim bRUN As Boolean = False
-                    If WBndx <> 0 Then bRUN = True
-                    If bRUN = True Then
+                    If WBndx <> 0 Then
                         WB = EXCELmath.Workbooks(fNameOld)
                         If wb_list.Contains(WB.Name) = False Then
                             wb_list = wb_list & "*/\*" & WB.Name & "- connected"
@@ -332,9 +330,7 @@ SheetFound:
                         End If
                         WBndx = WBndx - 1
                     Loop
-                    Dim bRUN As Boolean = False
-                    If WBndx <> 0 Then bRUN = True
-                    If bRUN = True Then
+                    If WBndx <> 0 Then
 
                         WB = EXCELmath.Workbooks(fNameOld)
                         If wb_list.Contains(WB.Name) = False Then
@@ -598,9 +594,7 @@ SheetFound:
                         End If
                         WBndx = WBndx - 1
                     Loop
-                    Dim bRUN As Boolean = False
-                    If WBndx <> 0 Then bRUN = True
-                    If bRUN = True Then
+                    If WBndx <> 0 Then
 
                         WB = EXCELmath.Workbooks(fNameOld)
                         If wb_list.Contains(WB.Name) = False Then
@@ -832,9 +826,7 @@ SheetFound:
                         End If
                         WBndx = WBndx - 1
                     Loop
-                    Dim bRUN As Boolean = False
-                    If WBndx <> 0 Then bRUN = True
-                    If bRUN = True Then
+                    If WBndx <> 0 Then
 
                         WB = EXCELmath.Workbooks(fNameOld)
                         If wb_list.Contains(WB.Name) = False Then
@@ -1025,9 +1017,7 @@ SheetFound:
                     End If
                     WBndx = WBndx - 1
                 Loop
-                Dim bRUN As Boolean = False
-                If WBndx <> 0 Then bRUN = True
-                If bRUN = True Then
+                If WBndx <> 0 Then
 
                     WB = EXCELmath.Workbooks(fNameOld)
                     If wb_list.Contains(WB.Name) = False Then
@@ -1267,9 +1257,7 @@ SheetFound:
                     End If
                     WBndx = WBndx - 1
                 Loop
-                Dim bRUN As Boolean = False
-                If WBndx <> 0 Then bRUN = True
-                If bRUN = True Then
+                If WBndx <> 0 Then
 
                     WB = EXCELmath.Workbooks(fNameOld)
                     If wb_list.Contains(WB.Name) = False Then
@@ -1643,9 +1631,7 @@ SheetFound:
                         End If
                         WBndx = WBndx - 1
                     Loop
-                    Dim bRUN As Boolean = False
-                    If WBndx <> 0 Then bRUN = True
-                    If bRUN = True Then
+                    If WBndx <> 0 Then
 
                         WB = EXCELmath.Workbooks(fNameOld)
                         If wb_list.Contains(WB.Name) = False Then
